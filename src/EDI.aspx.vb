@@ -80,7 +80,7 @@ Partial Class Inventory_EDI
 
                                 Else
 
-                                    ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ " & results_text.ToString & "');", True)
+                                    ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ " & HttpUtility.JavaScriptStringEncode(results_text) & "');", True)
                                 End If
 
                             Case Else
@@ -91,7 +91,7 @@ Partial Class Inventory_EDI
 
                                 Else
 
-                                    ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ " & results_text.ToString & "');", True)
+                                    ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ " & HttpUtility.JavaScriptStringEncode(results_text) & "');", True)
                                 End If
                         End Select
                     End If
@@ -537,7 +537,8 @@ Partial Class Inventory_EDI
         Return flag
     End Function
 
-    Private Function IsUnderAppData(ByVal file_folder As String, ByVal file_name As String) As Boolean
+    Friend Shared Function IsUnderAppData(ByVal file_folder As String, ByVal file_name As String) As Boolean
+        Dim Server As HttpServerUtility = HttpContext.Current.Server
         Dim basePath As String = Path.GetFullPath(Server.MapPath("~/App_Data")).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
         Dim targetPath As String = Path.GetFullPath(Path.Combine(Server.MapPath("~/App_Data" & "//" & file_folder & "/"), If(file_name, "")))
         Return (targetPath.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar).StartsWith(basePath, StringComparison.OrdinalIgnoreCase)
