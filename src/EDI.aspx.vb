@@ -42,7 +42,7 @@ Partial Class Inventory_EDI
                         Dim vendor_id As Integer = CInt(Request.QueryString("vendorId"))
 
                         confirm_head = sendDataToFTPServer(folder_name, filename_head, vendor_id, results_text)
-                        confirm_detail = sendDataToFTPServer(folder_name, filename_detail, vendor_id, results_text)
+                        confirm_detail = confirm_head AndAlso sendDataToFTPServer(folder_name, filename_detail, vendor_id, results_text)
                         If (confirm_head = True And confirm_detail = True) Then
                             ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('!! ระบบส่งข้อมูลเรียบร้อยแล้ว');", True)
 
@@ -116,7 +116,7 @@ Partial Class Inventory_EDI
 
         Catch ex As Exception
 
-            ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ');", True)
+            ClientScript.RegisterStartupScript(Me.GetType(), "myalert", "alert('!! ระบบส่งข้อมูลไม่สำเสร็จ " & HttpUtility.JavaScriptStringEncode(ex.Message) & "');", True)
         End Try
     End Sub
 #End Region
@@ -162,30 +162,30 @@ Partial Class Inventory_EDI
                 If objTable.Rows(i)("supplier_id") = 161 Then
                     result_data.Append("<tr><td align=""center"">" & i + 1 & ".</td>" & _
                                                        "<td align=""center""><img src=""../images/BackOffice/" & icon_name & """ ></td>" & _
-                                                       "<td>" & objTable.Rows(i)("document_number") & "</td>" & _
-                                                       "<td>" & objTable.Rows(i)("vendorName") & "</td>" & _
-                                                       "<td><div><a href=""DownloadFile.aspx?file_name=" & objTable.Rows(i)("file_head") & "&file_folder=" & objTable.Rows(i)("file_folder") & """>" & objTable.Rows(i)("file_head") & "</a></div>" & _
-                                                       "<div><a href=""DownloadFile.aspx?file_name=" & objTable.Rows(i)("file_details") & "&file_folder=" & objTable.Rows(i)("file_folder") & """>" & objTable.Rows(i)("file_details") & "</a></div></td>" & _
+                                                       "<td>" & HttpUtility.HtmlEncode(objTable.Rows(i)("document_number")) & "</td>" & _
+                                                       "<td>" & HttpUtility.HtmlEncode(objTable.Rows(i)("vendorName")) & "</td>" & _
+                                                       "<td><div><a href=""DownloadFile.aspx?file_name=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_head").ToString()) & "&file_folder=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_folder").ToString()) & """>" & HttpUtility.HtmlEncode(objTable.Rows(i)("file_head")) & "</a></div>" & _
+                                                       "<div><a href=""DownloadFile.aspx?file_name=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_details").ToString()) & "&file_folder=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_folder").ToString()) & """>" & HttpUtility.HtmlEncode(objTable.Rows(i)("file_details")) & "</a></div></td>" & _
                                                        "<td>" & objTable.Rows(i)("log_date") & "</td>" & _
                                                        "<td>" & objTable.Rows(i)("log_updatedate") & "</td>" & _
                                                        "<td align=""center""><a title=""SEND FILE"" href=""EDI.aspx?action=1&log_id=" & objTable.Rows(i)("id") & _
-                                                       "&file_header=" & objTable.Rows(i)("file_head") & "&file_detail=" & objTable.Rows(i)("file_details") & _
-                                                       "&file_folder=" & objTable.Rows(i)("file_folder") & "&vendorId=" & objTable.Rows(i)("supplier_id") & """ " & _
+                                                       "&file_header=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_head").ToString()) & "&file_detail=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_details").ToString()) & _
+                                                       "&file_folder=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_folder").ToString()) & "&vendorId=" & objTable.Rows(i)("supplier_id") & """ " & _
                                                        "onClick=" & Chr(34) & "javascript:return confirm('คุณต้องการส่งเอกสารสังซื่อไปยังผู้จัดจำหน่ายใช่หรือไม่')" & Chr(34) & ">" & _
                                                        "<img src=""../images/BackOffice/files_import.gif"" ></a></td></tr>")
 
                 Else
                     result_data.Append("<tr><td align=""center"">" & i + 1 & ".</td>" & _
                                                        "<td align=""center""><img src=""../images/BackOffice/" & icon_name & """ ></td>" & _
-                                                       "<td>" & objTable.Rows(i)("document_number") & "</td>" & _
-                                                       "<td>" & objTable.Rows(i)("vendorName") & "</td>" & _
-                                                       "<td><div><a href=""DownloadFile.aspx?file_name=" & objTable.Rows(i)("file_head") & "&file_folder=" & objTable.Rows(i)("file_folder") & """>" & objTable.Rows(i)("file_head") & "</a></div>" & _
+                                                       "<td>" & HttpUtility.HtmlEncode(objTable.Rows(i)("document_number")) & "</td>" & _
+                                                       "<td>" & HttpUtility.HtmlEncode(objTable.Rows(i)("vendorName")) & "</td>" & _
+                                                       "<td><div><a href=""DownloadFile.aspx?file_name=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_head").ToString()) & "&file_folder=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_folder").ToString()) & """>" & HttpUtility.HtmlEncode(objTable.Rows(i)("file_head")) & "</a></div>" & _
                                                        "</td>" & _
                                                        "<td>" & objTable.Rows(i)("log_date") & "</td>" & _
                                                        "<td>" & objTable.Rows(i)("log_updatedate") & "</td>" & _
                                                        "<td align=""center""><a title=""SEND FILE"" href=""EDI.aspx?action=2&log_id=" & objTable.Rows(i)("id") & _
-                                                       "&file_header=" & objTable.Rows(i)("file_head") & "&file_detail=" & objTable.Rows(i)("file_details") & _
-                                                       "&file_folder=" & objTable.Rows(i)("file_folder") & "&vendorId=" & objTable.Rows(i)("supplier_id") & """ " & _
+                                                       "&file_header=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_head").ToString()) & "&file_detail=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_details").ToString()) & _
+                                                       "&file_folder=" & HttpUtility.UrlEncode(objTable.Rows(i)("file_folder").ToString()) & "&vendorId=" & objTable.Rows(i)("supplier_id") & """ " & _
                                                        "onClick=" & Chr(34) & "javascript:return confirm('คุณต้องการส่งเอกสารสังซื่อไปยังผู้จัดจำหน่ายใช่หรือไม่')" & Chr(34) & ">" & _
                                                        "<img src=""../images/BackOffice/files_import.gif"" ></a></td></tr>")
                 End If
@@ -489,7 +489,8 @@ Partial Class Inventory_EDI
             TemplateCodeList = TemplateCode.Split("_")
             shopName = TemplateCodeList(0)
         Catch ex As Exception
-
+            result_text = ex.Message
+            Return False
         End Try
 
         objTable = objDB.List("SELECT *  FROM ProgramPropertyValue WHERE ProgramTypeID=3 AND PropertyID=" & value_propertyID & " AND KeyID=1", objCnn)

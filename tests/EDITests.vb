@@ -33,14 +33,14 @@ Public Class EDITests
         Sql("REPLACE INTO ProgramPropertyValue VALUES (3, @p0, 1, @p1)", propertyId, "supplier,ip=127.0.0.1:2121,user=edi,pass=" & password & ",path=" & folder)
     End Sub
 
-    ' A log row with its files in App_Data/<new folder>/; returns its document number.
-    Private Shared Function AddLog(vendor As Integer, logDate As Date, Optional status As Integer = 0, Optional documentid As Integer = 0) As String
+    ' A log row with its files in App_Data/<new folder>/, the header named number & head; returns its document number.
+    Private Shared Function AddLog(vendor As Integer, logDate As Date, Optional status As Integer = 0, Optional documentid As Integer = 0, Optional head As String = "_H.txt") As String
         Dim number As String = "PO-" & Guid.NewGuid().ToString("N").Substring(0, 10)
         Directory.CreateDirectory(Path.Combine(AppData, number))
-        File.WriteAllText(Path.Combine(AppData, number, number & "_H.txt"), "head " & number & vbCrLf)
+        File.WriteAllText(Path.Combine(AppData, number, number & head), "head " & number & vbCrLf)
         File.WriteAllText(Path.Combine(AppData, number, number & "_D.txt"), "detail " & number & vbCrLf)
         Sql("INSERT INTO purchasedocument_log (documentid, shopid, supplier_id, document_number, file_head, file_details, file_folder, log_date, log_updatedate, log_status) " &
-            "VALUES (@p0, 1, @p1, @p2, @p3, @p4, @p2, @p5, '2000-01-01', @p6)", documentid, vendor, number, number & "_H.txt", number & "_D.txt", logDate, status)
+            "VALUES (@p0, 1, @p1, @p2, @p3, @p4, @p2, @p5, '2000-01-01', @p6)", documentid, vendor, number, number & head, number & "_D.txt", logDate, status)
         Return number
     End Function
 
@@ -154,13 +154,18 @@ Public Class EDITests
         Assert.True(OnServer("ho", number & "_D.txt"))
         Assert.Equal(1, Field(number, "log_status"))
         Assert.True(CDate(Field(number, "log_updatedate")).Year > 2000)
+
+        Dim headerMissing As String = AddLog(161, Today)
+        File.Delete(Path.Combine(AppData, headerMissing, headerMissing & "_H.txt"))
+        Assert.Contains("alert('!! ระบบส่งข้อมูลไม่สำเสร็จ", Send(headerMissing, Today))
+        Assert.Equal(99, Field(headerMissing, "log_status"))
     End Sub
 
     <Fact>
     Public Sub BranchSendUsesSetting1000_ElseSetting18()
-        Dim first As String = AddLog(200, Today)
+        Dim first As String = AddLog(200, Today, head:=" A&B #1.txt")
         Send(first, Today)
-        Assert.True(OnServer("p1000", first & "_H.txt"))
+        Assert.True(OnServer("p1000", first & " A&B #1.txt"))
         Assert.False(OnServer("p1000", first & "_D.txt"))
         Assert.Equal(1, Field(first, "log_status"))
 
@@ -208,11 +213,13 @@ Public Class EDITests
 
     <Fact>
     Public Sub ListedFileDownloads_AndANameLeavingAppDataIsNotFound()
-        Dim number As String = AddLog(200, Today)
-        Dim link As String = Regex.Match(GetPage("EDI.aspx"), "href=""(DownloadFile\.aspx\?[^""]*file_folder=" & number & ")""").Groups(1).Value
+        Dim number As String = AddLog(200, Today, head:=" A&B #1.txt")
+        Dim page As String = GetPage("EDI.aspx")
+        Assert.Contains(">" & number & " A&amp;B #1.txt</a>", page)
+        Dim link As String = Regex.Match(page, "href=""(DownloadFile\.aspx\?[^""]*file_folder=" & number & ")""").Groups(1).Value
 
         Using client As New WebClient
-            Assert.Equal(File.ReadAllBytes(Path.Combine(AppData, number, number & "_H.txt")), client.DownloadData(Site & link))
+            Assert.Equal(File.ReadAllBytes(Path.Combine(AppData, number, number & " A&B #1.txt")), client.DownloadData(Site & link))
             Dim refused = Assert.Throws(Of WebException)(Function() client.DownloadData(Site & "DownloadFile.aspx?file_name=Web.config&file_folder=..%2F"))
             Assert.Equal(HttpStatusCode.NotFound, CType(refused.Response, HttpWebResponse).StatusCode)
         End Using

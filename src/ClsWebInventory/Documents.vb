@@ -10,7 +10,7 @@ Namespace ClsWebInventory
         ' Uploads localstoragepath & file_name to ftpRoot & path & file_name; on failure result_text holds the reason.
         Public Function Document_GetFileFromFTP(ByVal ftpRoot As String, ByVal path As String, ByVal user As String, ByVal password As String, ByVal file_name As String, ByVal localstoragepath As String, ByVal ftp_option As FTPOption, ByRef result_text As String) As Boolean
             Try
-                Dim request As FtpWebRequest = FtpRequest(ftpRoot & path & file_name, user, password, WebRequestMethods.Ftp.UploadFile)
+                Dim request As FtpWebRequest = FtpRequest(ftpRoot & path & Uri.EscapeDataString(file_name), user, password, WebRequestMethods.Ftp.UploadFile)
                 request.UseBinary = (ftp_option <> FTPOption.saveAsTextfile)
                 Dim data As Byte() = File.ReadAllBytes(localstoragepath & file_name)
                 Using stream As Stream = request.GetRequestStream()
@@ -27,7 +27,7 @@ Namespace ClsWebInventory
         ' The size of the file on the server, read by a binary download (the server may refuse SIZE); -1 when it can't be read.
         Public Function Document_GetFileSizeFromFTP(ByVal ftpRoot As String, ByVal path As String, ByVal user As String, ByVal password As String, ByVal file_name As String, ByVal text As String) As Long
             Try
-                Dim request As FtpWebRequest = FtpRequest(ftpRoot & path & file_name, user, password, WebRequestMethods.Ftp.DownloadFile)
+                Dim request As FtpWebRequest = FtpRequest(ftpRoot & path & Uri.EscapeDataString(file_name), user, password, WebRequestMethods.Ftp.DownloadFile)
                 request.UseBinary = True
                 Using response As WebResponse = request.GetResponse(), copy As New MemoryStream
                     response.GetResponseStream().CopyTo(copy)
