@@ -10,7 +10,11 @@ service mariadb start > /dev/null
 mysql -e "CREATE DATABASE IF NOT EXISTS edi; CREATE USER IF NOT EXISTS 'edi'@'127.0.0.1' IDENTIFIED BY 'edi';
   GRANT ALL ON edi.* TO 'edi'@'127.0.0.1';"
 mysql edi < db/schema.sql
-if [ -f "$run/fastcgi.pid" ]; then kill "$(cat "$run/fastcgi.pid")" 2> /dev/null || true; fi
+if [ -f "$run/fastcgi.pid" ]; then
+  old=$(cat "$run/fastcgi.pid")
+  kill "$old" 2> /dev/null || true
+  while kill -0 "$old" 2> /dev/null; do sleep 1; done
+fi
 nohup fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 &
 echo $! > "$run/fastcgi.pid"
 cat > "$run/nginx.conf" <<EOF
