@@ -194,7 +194,7 @@ Partial Class Inventory_EDI
 
         End If
 
-        getElectroniDataInterchange = CStr(result_data.ToString())
+        getElectroniDataInterchange = result_data.ToString()
 
     End Function
 
@@ -356,10 +356,10 @@ Partial Class Inventory_EDI
             If text_value.IndexOf(",") > 0 Then
                 textcolAr = textAr.Split(",")
 
-                ftpServerIP = textcolAr(1).Split("=")(1).ToString()
-                username = textcolAr(2).Split("=")(1).ToString()
-                password = textcolAr(3).Split("=")(1).ToString()
-                dat_fullpath = textcolAr(4).Split("=")(1).ToString() & "/"
+                ftpServerIP = textcolAr(1).Split("=")(1)
+                username = textcolAr(2).Split("=")(1)
+                password = textcolAr(3).Split("=")(1)
+                dat_fullpath = textcolAr(4).Split("=")(1) & "/"
             End If
         End If
         Dim confirm_download As Boolean
@@ -434,10 +434,10 @@ Partial Class Inventory_EDI
             If text_value.IndexOf(",") > 0 Then
                 textcolAr = textAr.Split(",")
 
-                ftpServerIP = textcolAr(1).Split("=")(1).ToString()
-                username = textcolAr(2).Split("=")(1).ToString()
-                password = textcolAr(3).Split("=")(1).ToString()
-                dat_fullpath = textcolAr(4).Split("=")(1).ToString() & "/"
+                ftpServerIP = textcolAr(1).Split("=")(1)
+                username = textcolAr(2).Split("=")(1)
+                password = textcolAr(3).Split("=")(1)
+                dat_fullpath = textcolAr(4).Split("=")(1) & "/"
             End If
         End If
         Dim confirm_download As Boolean
@@ -510,10 +510,10 @@ Partial Class Inventory_EDI
             If text_value.IndexOf(",") > 0 Then
                 textcolAr = textAr.Split(",")
 
-                ftpServerIP = textcolAr(1).Split("=")(1).ToString()
-                username = textcolAr(2).Split("=")(1).ToString()
-                password = textcolAr(3).Split("=")(1).ToString()
-                dat_fullpath = textcolAr(4).Split("=")(1).ToString() & "/" & shopName & "/"
+                ftpServerIP = textcolAr(1).Split("=")(1)
+                username = textcolAr(2).Split("=")(1)
+                password = textcolAr(3).Split("=")(1)
+                dat_fullpath = textcolAr(4).Split("=")(1) & "/" & shopName & "/"
             End If
         End If
         Dim confirm_download As Boolean
