@@ -349,12 +349,10 @@ Partial Class Inventory_EDI
 
             Dim text_value As String = ""
             text_value = objTable.Rows(0)("PropertyTextValue")
-            Dim textAr As String
             Dim textcolAr As String()
-            textAr = text_value
 
             If text_value.IndexOf(",") > 0 Then
-                textcolAr = textAr.Split(",")
+                textcolAr = text_value.Split(",")
 
                 ftpServerIP = textcolAr(1).Split("=")(1)
                 username = textcolAr(2).Split("=")(1)
@@ -362,8 +360,6 @@ Partial Class Inventory_EDI
                 dat_fullpath = textcolAr(4).Split("=")(1) & "/"
             End If
         End If
-        Dim confirm_download As Boolean
-        confirm_download = False
 
         If (Not username = "") And (Not password = "") And (Not ftpServerIP = "") And (Not dat_fullpath = "") Then
 
@@ -427,12 +423,10 @@ Partial Class Inventory_EDI
 
             Dim text_value As String = ""
             text_value = objTable.Rows(0)("PropertyTextValue")
-            Dim textAr As String
             Dim textcolAr As String()
-            textAr = text_value
 
             If text_value.IndexOf(",") > 0 Then
-                textcolAr = textAr.Split(",")
+                textcolAr = text_value.Split(",")
 
                 ftpServerIP = textcolAr(1).Split("=")(1)
                 username = textcolAr(2).Split("=")(1)
@@ -440,8 +434,6 @@ Partial Class Inventory_EDI
                 dat_fullpath = textcolAr(4).Split("=")(1) & "/"
             End If
         End If
-        Dim confirm_download As Boolean
-        confirm_download = False
 
         If (Not username = "") And (Not password = "") And (Not ftpServerIP = "") And (Not dat_fullpath = "") Then
 
@@ -503,12 +495,10 @@ Partial Class Inventory_EDI
 
             Dim text_value As String = ""
             text_value = objTable.Rows(0)("PropertyTextValue")
-            Dim textAr As String
             Dim textcolAr As String()
-            textAr = text_value
 
             If text_value.IndexOf(",") > 0 Then
-                textcolAr = textAr.Split(",")
+                textcolAr = text_value.Split(",")
 
                 ftpServerIP = textcolAr(1).Split("=")(1)
                 username = textcolAr(2).Split("=")(1)
@@ -516,8 +506,6 @@ Partial Class Inventory_EDI
                 dat_fullpath = textcolAr(4).Split("=")(1) & "/" & shopName & "/"
             End If
         End If
-        Dim confirm_download As Boolean
-        confirm_download = False
 
         If (Not username = "") And (Not password = "") And (Not ftpServerIP = "") And (Not dat_fullpath = "") Then
 
